@@ -1,0 +1,43 @@
+/* Stand-in for Windows' dwmapi.dll, for running the program under Mono: the window manager's
+ * composition flag and glass colour, kept in the desktop's state (state.c). */
+#include <stdio.h>
+#include "state.h"
+
+/* Seven 64-bit fields, as WinAPI.vb declares DWM_COLORIZATION_PARAMS. */
+typedef struct {
+    long long fields[7];
+} DWM_COLORIZATION_PARAMS;
+
+static const char *const field_keys[7] = {
+    "Color1", "Color2", "Intensity", "Unknown1", "Unknown2", "Unknown3", "Opaque"
+};
+
+/* Mono ignores PreserveSig:=False and calls this with no argument: the BOOL it answers is the flag. */
+int DwmIsCompositionEnabled(void)
+{
+    return state_number("Composition", 1) != 0;
+}
+
+/* Exported by ordinal on Windows; Mono looks the ordinals up by these literal names. */
+HRESULT DwmGetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters) __asm__("\"#127\"");
+HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, long long unknown) __asm__("\"#131\"");
+
+HRESULT DwmGetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters)
+{
+    for (int i = 0; i < 7; i++)
+        parameters->fields[i] = state_number(field_keys[i], 0);
+    return S_OK;
+}
+
+HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, long long unknown)
+{
+    char text[7][24];
+    const char *values[7];
+
+    (void)unknown;
+    for (int i = 0; i < 7; i++) {
+        snprintf(text[i], sizeof text[i], "%lld", parameters->fields[i]);
+        values[i] = text[i];
+    }
+    return state_write(field_keys, values, 7);
+}
