@@ -4,11 +4,11 @@ Imports System.Runtime.InteropServices
 Module Main
 
     <DllImport("OLE32.DLL")> _
-    Public Function CoCreateInstance(ByRef ClassGuid As Guid, ByVal pUnkOuter As IntPtr, ByVal dwClsContext As Int32, ByRef InterfaceGuid As Guid, ByRef Result As IActiveDesktop) As IntPtr
+    Public Function CoCreateInstance(ByRef ClassGuid As Guid, ByVal pUnkOuter As IntPtr, ByVal dwClsContext As Int32, ByRef InterfaceGuid As Guid, <Out()> ByRef Result As IActiveDesktop) As IntPtr
     End Function
 
-    Private CLSID_ActiveDesktop As Guid
-    Private IID_IActiveDesktop As Guid
+    Private CLSID_ActiveDesktop As New Guid("75048700-EF1F-11D0-9888-006097DEACF9")
+    Private IID_IActiveDesktop As New Guid("F490EB00-1240-11D1-9888-006097DEACF9")
 
     Private Const CLSCTX_INPROC_SERVER As Integer = 1
     Private filename As String
@@ -124,7 +124,7 @@ Module Main
     Declare Function FindWindow Lib "user32" _
         Alias "FindWindowA" _
         (ByVal lpClassName As String, _
-        ByVal lpWindowName As String) As IntPtr
+        <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As IntPtr
 
 
     Declare Function FindWindowEx Lib "user32" _
