@@ -15,7 +15,11 @@ static const char *const field_keys[7] = {
 /* Mono ignores PreserveSig:=False and calls this with no argument: the BOOL it answers is the flag. */
 int DwmIsCompositionEnabled(void)
 {
-    return state_number("Composition", 1) != 0;
+    const char *key = "Composition";
+    long long composition = 1;
+
+    state_numbers(&key, &composition, 1);
+    return composition != 0;
 }
 
 /* Exported by ordinal on Windows; Mono looks the ordinals up by these literal names. */
@@ -25,7 +29,8 @@ HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, long l
 HRESULT DwmGetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters)
 {
     for (int i = 0; i < 7; i++)
-        parameters->fields[i] = state_number(field_keys[i], 0);
+        parameters->fields[i] = 0;
+    state_numbers(field_keys, parameters->fields, 7);
     return S_OK;
 }
 

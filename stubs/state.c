@@ -36,16 +36,16 @@ static int line_key(const char *line, const char *const keys[], int n)
     return -1;
 }
 
-long long state_number(const char *key, long long missing)
+void state_numbers(const char *const keys[], long long values[], int n)
 {
     char *text = read_state();
-    long long value = missing;
 
-    for (char *line = text ? strtok(text, "\r\n") : NULL; line; line = strtok(NULL, "\r\n"))
-        if (line_key(line, &key, 1) == 0)
-            value = strtoll(line + strlen(key) + 1, NULL, 10);
+    for (char *line = text ? strtok(text, "\r\n") : NULL; line; line = strtok(NULL, "\r\n")) {
+        int i = line_key(line, keys, n);
+        if (i >= 0)
+            values[i] = strtoll(line + strlen(keys[i]) + 1, NULL, 10);
+    }
     free(text);
-    return value;
 }
 
 HRESULT state_write(const char *const keys[], const char *const values[], int n)

@@ -8,8 +8,9 @@ typedef int HRESULT;
 #define S_OK 0
 #define E_FAIL ((HRESULT)0x80004005)
 
-/* The key's value as a decimal integer, or missing where the key or the file is absent. */
-long long state_number(const char *key, long long missing);
+/* Reads each of the n keys' values as a decimal integer; a key or file that is absent leaves
+ * its value as the caller set it. */
+void state_numbers(const char *const keys[], long long values[], int n);
 
 /* Sets each of the n keys to its value, keeping the file's other keys. */
 HRESULT state_write(const char *const keys[], const char *const values[], int n);
