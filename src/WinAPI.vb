@@ -7,7 +7,7 @@ Public Class WinAPI
     ''' this order. Only Color1 is assigned elsewhere; the rest are written back as read.
     ''' </summary>
     Public Structure DWM_COLORIZATION_PARAMS
-        Public Color1 As Long, Color2 As Long, Intensity As Long, Unknown1 As Long, Unknown2 As Long, Unknown3 As Long, Opaque As Long
+        Public Color1 As Integer, Color2 As Integer, Intensity As Integer, Unknown1 As Integer, Unknown2 As Integer, Unknown3 As Integer, Opaque As Integer
     End Structure
 
     ''' <summary>
@@ -53,7 +53,7 @@ Public Class WinAPI
     ''' fields it does not touch go back unchanged.
     ''' </summary>
     <DllImport("dwmapi.dll", EntryPoint:="#131", PreserveSig:=False)> _
-    Public Shared Sub DwmSetColorizationParameters(ByRef parameters As DWM_COLORIZATION_PARAMS, ByVal uUnknown As Long)
+    Public Shared Sub DwmSetColorizationParameters(ByRef parameters As DWM_COLORIZATION_PARAMS, ByVal uUnknown As Integer)
     End Sub
 
     Public Const WM_GETICON = &H7F

@@ -3,9 +3,9 @@
 #include <stdio.h>
 #include "state.h"
 
-/* Seven 64-bit fields, as WinAPI.vb declares DWM_COLORIZATION_PARAMS. */
+/* Seven 32-bit fields, as Windows lays out DWM_COLORIZATION_PARAMS. */
 typedef struct {
-    long long fields[7];
+    int fields[7];
 } DWM_COLORIZATION_PARAMS;
 
 static const char *const field_keys[7] = {
@@ -24,24 +24,26 @@ int DwmIsCompositionEnabled(void)
 
 /* Exported by ordinal on Windows; Mono looks the ordinals up by these literal names. */
 HRESULT DwmGetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters) __asm__("\"#127\"");
-HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, long long unknown) __asm__("\"#131\"");
+HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, unsigned int unknown) __asm__("\"#131\"");
 
 HRESULT DwmGetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters)
 {
+    long long values[7] = { 0 };
+
+    state_numbers(field_keys, values, 7);
     for (int i = 0; i < 7; i++)
-        parameters->fields[i] = 0;
-    state_numbers(field_keys, parameters->fields, 7);
+        parameters->fields[i] = (int)values[i];
     return S_OK;
 }
 
-HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, long long unknown)
+HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, unsigned int unknown)
 {
     char text[7][24];
     const char *values[7];
 
     (void)unknown;
     for (int i = 0; i < 7; i++) {
-        snprintf(text[i], sizeof text[i], "%lld", parameters->fields[i]);
+        snprintf(text[i], sizeof text[i], "%d", parameters->fields[i]);
         values[i] = text[i];
     }
     return state_write(field_keys, values, 7);
