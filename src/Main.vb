@@ -57,8 +57,8 @@ Module Main
                 ' Released only after both the wallpaper and the tint have been handled.
                 Runtime.InteropServices.Marshal.ReleaseComObject(ActiveDesktop)
             Else
-                ' Shown only when no desktop object was created; failures inside perform never
-                ' reach here.
+                ' Shown here when no desktop object was created; perform shows it for its own
+                ' failures.
                 MsgBox("An error has occured whilst attempting a Windows 7 wallpaper change")
             End If
             End
@@ -82,7 +82,7 @@ Module Main
 
     ''' <summary>
     ''' Always returns 1. Any exception from the window lookup or the COM calls is caught and
-    ''' discarded.
+    ''' shown as the same error message that Main gives when no desktop object is created.
     ''' </summary>
     Private Function perform(ByVal filename As String) As Integer
         Const WM_SPAWN_WORKER As Integer = &H52C
@@ -105,6 +105,7 @@ Module Main
 
             End If
         Catch
+            MsgBox("An error has occured whilst attempting a Windows 7 wallpaper change")
         End Try
 
         Return 1
