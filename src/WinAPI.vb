@@ -43,7 +43,6 @@ Public Class WinAPI
     Public Shared Sub DwmGetColorizationParameters(ByRef parameters As DWM_COLORIZATION_PARAMS)
     End Sub
 
-    ' WINDOWS 7 UPDATE: The actual function is called DwmIsCompositionEnabled (not ...Active).
     <DllImport("dwmapi.dll", EntryPoint:="DwmIsCompositionEnabled", PreserveSig:=False)> _
     Public Shared Function DwmIsCompositionEnabled() As Boolean
     End Function
