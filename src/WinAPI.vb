@@ -128,7 +128,7 @@ Public Class WinAPI
 
     <DllImport("user32.dll")> Public Shared Function GetDC(ByVal ptr As IntPtr) As IntPtr
     End Function
-    <DllImport("user32.dll")> Public Shared Function GetSystemMetrics(ByVal abc As Integer) As Integer
+    <DllImport("user32.dll")> Public Shared Function GetSystemMetrics(ByVal nIndex As Integer) As Integer
     End Function
     <DllImport("user32.dll")> Public Shared Function GetWindowDC(ByVal ptr As Integer) As IntPtr
     End Function
