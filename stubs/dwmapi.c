@@ -16,7 +16,7 @@ static const char *const field_keys[7] = {
 int DwmIsCompositionEnabled(void)
 {
     const char *key = "Composition";
-    long long composition = 1;
+    int composition = 1;
 
     state_numbers(&key, &composition, 1);
     return composition != 0;
@@ -28,11 +28,8 @@ HRESULT DwmSetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters, unsign
 
 HRESULT DwmGetColorizationParameters(DWM_COLORIZATION_PARAMS *parameters)
 {
-    long long values[7] = { 0 };
-
-    state_numbers(field_keys, values, 7);
-    for (int i = 0; i < 7; i++)
-        parameters->fields[i] = (int)values[i];
+    *parameters = (DWM_COLORIZATION_PARAMS){ { 0 } };
+    state_numbers(field_keys, parameters->fields, 7);
     return S_OK;
 }
 

@@ -36,14 +36,14 @@ static int line_key(const char *line, const char *const keys[], int n)
     return -1;
 }
 
-void state_numbers(const char *const keys[], long long values[], int n)
+void state_numbers(const char *const keys[], int values[], int n)
 {
     char *text = read_state();
 
     for (char *line = text ? strtok(text, "\r\n") : NULL; line; line = strtok(NULL, "\r\n")) {
         int i = line_key(line, keys, n);
         if (i >= 0)
-            values[i] = strtoll(line + strlen(keys[i]) + 1, NULL, 10);
+            values[i] = (int)strtoll(line + strlen(keys[i]) + 1, NULL, 10);
     }
     free(text);
 }

@@ -10,7 +10,7 @@ typedef int HRESULT;
 
 /* Reads each of the n keys' values as a decimal integer; a key or file that is absent leaves
  * its value as the caller set it. */
-void state_numbers(const char *const keys[], long long values[], int n);
+void state_numbers(const char *const keys[], int values[], int n);
 
 /* Sets each of the n keys to its value, keeping the file's other keys. */
 HRESULT state_write(const char *const keys[], const char *const values[], int n);
